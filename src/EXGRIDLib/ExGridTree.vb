@@ -335,11 +335,12 @@ Public Class ExGridTree
     ''' Swaps the order of two siblings in the cache only. Grid rows keep their order until the
     ''' parent is reloaded with LoadTreeLeaf. Both nodes must have the same parent row.
     ''' </summary>
-    Public Sub ExchangeNodeKey(lsNodeKey1 As String, lsNodeKey2 As String)
+    Public Sub ExchangeNodeKey(lsNodeKey1 As String, lsNodeKey2 As String, Optional lsEmptyFNodeKey As String = "Root")
         '1.交换在父节点 ParentChildrenNodeKeyMapping 中的位置
         If ParentChildrenNodeKeyMapping.ContainsKey(lsNodeKey1) AndAlso ParentChildrenNodeKeyMapping.ContainsKey(lsNodeKey2) Then
             If ExGrid.Items.ItemParent(GetItem(lsNodeKey1)) = ExGrid.Items.ItemParent(GetItem(lsNodeKey2)) Then
                 Dim lsFNodeKey As String = GetNodeKey(ExGrid.Items.ItemParent(GetItem(lsNodeKey1)))
+                If String.IsNullOrEmpty(lsFNodeKey) Then lsFNodeKey = lsEmptyFNodeKey
                 If ParentChildrenNodeKeyMapping(lsFNodeKey).Contains(lsNodeKey1) AndAlso ParentChildrenNodeKeyMapping(lsFNodeKey).Contains(lsNodeKey2) Then
                     Dim liIndex1, liIndex2 As Integer
                     For liIndex As Integer = 0 To ParentChildrenNodeKeyMapping(lsFNodeKey).Count - 1
