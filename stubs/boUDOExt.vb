@@ -24,10 +24,7 @@ End Enum
 Public Class BusinessObject
     Private ReadOnly moDag As DataAccessGate
 
-    Public ReadOnly Property Code As String
-
     Public Sub New(lsCode As String)
-        Code = lsCode
         moDag = New DataAccessGate("@" & lsCode)
     End Sub
 
@@ -173,12 +170,10 @@ End Class
 Public Class UDOException
     Inherits Exception
 
-    Public ReadOnly Property BusinessObject As BusinessObject
     Public ReadOnly Property Code As String
 
     Public Sub New(loBusinessObject As BusinessObject, lsCode As String, lsMessage As String)
         MyBase.New(lsMessage)
-        BusinessObject = loBusinessObject
         Code = lsCode
     End Sub
 
