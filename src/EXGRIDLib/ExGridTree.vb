@@ -169,8 +169,8 @@ Public Class ExGridTree
             Exit Sub
         End If
 
-        ' An empty parent key files the node under lsEmptyFNodeKey, which LoadTreeLeaf reads for
-        ' an empty key as well. Both calls need the same value.
+        ' An empty parent key files the node under lsEmptyFNodeKey, which LoadTreeLeaf and
+        ' ExchangeNodeKey read for an empty key as well. All three calls need the same value.
         If String.IsNullOrEmpty(lsFNodeKey) Then
             lsFNodeKey = lsEmptyFNodeKey
         End If
@@ -333,7 +333,8 @@ Public Class ExGridTree
 #Region "Exchange Between Nodes"
     ''' <summary>
     ''' Swaps the order of two siblings in the cache only. Grid rows keep their order until the
-    ''' parent is reloaded with LoadTreeLeaf. Both nodes must have the same parent row.
+    ''' parent is reloaded with LoadTreeLeaf. Both nodes must have the same parent row; top-level
+    ''' rows are looked up under lsEmptyFNodeKey.
     ''' </summary>
     Public Sub ExchangeNodeKey(lsNodeKey1 As String, lsNodeKey2 As String, Optional lsEmptyFNodeKey As String = "Root")
         '1.交换在父节点 ParentChildrenNodeKeyMapping 中的位置
