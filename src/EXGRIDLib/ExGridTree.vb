@@ -75,8 +75,8 @@ Public Class ExGridTree
         Dim liNewR As Long = loColor.R
         Dim liNewG As Long = loColor.G * 256
         Dim liNewB As Long = loColor.B * 65536
-        Dim liIndex As Long = liNewR + liNewG + liNewB
-        Return Convert.ToUInt32(liIndex)
+        Dim liColor As Long = liNewR + liNewG + liNewB
+        Return Convert.ToUInt32(liColor)
     End Function
 
     ''' <summary>
