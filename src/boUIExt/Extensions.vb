@@ -713,7 +713,7 @@ Public Module MatrixExtMethods
                         ' Offsets are keyed by TableName for DBDataSources and by UniqueID for
                         ' DataTables, and the restore loop looks them up by the same keys.
                         lodicDbdsBeforeSwap.Add(loDbds.TableName, loDbds.Offset)
-                        loDbds.Offset = liRow - 1
+                        loDbds.Offset = lliOffset
                     End If
                 ElseIf TypeOf loDsTem Is SAPbouiCOM.DataTable Then
                     loDt = loDsTem
@@ -721,7 +721,7 @@ Public Module MatrixExtMethods
                         ' If two bound sources share a key, Add throws; the Finally block still
                         ' restores the offsets already recorded.
                         lodicDtBeforeSwap.Add(loDt.UniqueID, loDt.Rows.Offset)
-                        loDt.Rows.Offset = liRow - 1
+                        loDt.Rows.Offset = lliOffset
                     End If
                 End If
             Next
