@@ -95,7 +95,7 @@ Public Module DataAccessGateExtMethods
         Decimal.TryParse(loDag.GetValue(liColIndex, liOffset), lcRetVal)
         Return lcRetVal
     End Function
-    'GetValueDoubl
+    'GetValueDouble
     <Extension()>
     Public Function GetValueDouble(loDag As DataAccessGate, lsColUid As String) As Double
         Return loDag.GetValue(Of Double)(lsColUid, loDag.Offset, Nothing)

@@ -121,7 +121,7 @@ Public Module DataTableExtMethods
         Decimal.TryParse(loDt.GetValue(liColIndex, liOffset, ""), lcRetVal)
         Return lcRetVal
     End Function
-    'GetValueDoubl
+    'GetValueDouble
     <Extension()>
     Public Function GetValueDouble(loDt As DataTable, lsColUid As String) As Double
         ' Nothing passed for a Double argument is 0.
@@ -155,7 +155,7 @@ Public Module DataTableExtMethods
         Next
         Return liRet_MaxId
     End Function
-    'GetValueString
+    'GetValueStr
     <Obsolete>
     <Extension()>
     Public Function GetValueStr(loDt As DataTable, lsColUid As String) As String
